@@ -1098,11 +1098,11 @@ Public Class Form1
             End If
         Next
         Try
-            mobjListener.Stop() ' stop the listener.
+            mobjThread.Abort() ' abort the listening loop while it waits for a connection (once stopped, it only spins on exceptions).
         Catch
         End Try
         Try
-            mobjThread.Abort() ' abort the listening loop.
+            mobjListener.Stop() ' stop the listener.
         Catch
         End Try
         Try
