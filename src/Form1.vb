@@ -141,6 +141,10 @@ Public Class Form1
         End If
     End Sub 'New_Client 
     Private Sub UpdateStatus(ByVal t As String) ' It adds a new chain of text to the ListBox name LstStatus
+        If lstStatus.InvokeRequired Then
+            lstStatus.BeginInvoke(New StatusInvoker(AddressOf Me.UpdateStatus), New Object() {t})
+            Return
+        End If
         Try
             lstStatus.Items.Add(t)
             lstStatus.SetSelected(lstStatus.Items.Count - 1, True)

@@ -94,4 +94,14 @@ Public Class JobTests
         Assert.Equal("", Sql("select str_mess || user_option from operatorsweb where id_operator = 1"))
         Assert.Contains("listen", Status())
     End Sub
+
+    <Fact> Public Sub Job03_ClientJoins()
+        For Each name As String In "abcdefghijkl"
+            Assert.Equal("no_operator", Send("Client_Session", "First", name).Reply().<Key>.Value)
+        Next
+        Dim ana As Peer = Login("ana")
+        Dim joined As XElement = Send("Client_Session", "First", "dora").Reply()
+        Assert.Equal({"Client_ID", "1"}, {joined.<Key>.Value, joined.<id_operator>.Value})
+        Assert.Equal(joined.<CLIENT_ID>.Value, ana.Reply("Refresh").<Str_To_ID>.Value)
+    End Sub
 End Class
