@@ -433,6 +433,7 @@ Public Class Form1
 
                         Operator_List(1).obj_Client = mobjClient
                         Operator_List(1).Session_State = "connected"
+                        Operator_List(1).ID_operator = 1
                         Operator_List(1).Operator_Name = "ANONIMOUS"
                         Operator_List(1).Last_Contact = Date.Now
                         mess_list_operators(1).id_LastMessReceive = 0
@@ -569,6 +570,7 @@ Public Class Form1
                         Next
                         UpdateStatus("Connected Operator:  ")
                         Operator_List(id_lastoperator).count_clients = 0
+                        Operator_List(id_lastoperator).ID_operator = id_lastoperator
                         Operator_List(id_lastoperator).Session_State = "connected"
                         Operator_List(id_lastoperator).Operator_Name = user_client_name
                         Operator_List(id_lastoperator).obj_Client = mobjClient

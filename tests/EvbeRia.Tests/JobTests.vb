@@ -104,4 +104,23 @@ Public Class JobTests
         Assert.Equal({"Client_ID", "1"}, {joined.<Key>.Value, joined.<id_operator>.Value})
         Assert.Equal(joined.<CLIENT_ID>.Value, ana.Reply("Refresh").<Str_To_ID>.Value)
     End Sub
+
+    <Fact> Public Sub Job10_OperatorToOperator()
+        Dim ana As Peer = Login("ana")
+        Dim bob As Peer = Login("bob")
+        Dim cid As Peer = Login("cid")
+        Send("to_operator", "just you", "bob", strTo:="1", idOperator:="2")
+        Send("to_operator", "all of you", "bob", strTo:="all", idOperator:="2")
+        Assert.Equal({"just you", "all of you"}, {ana.Reply("from_operator").<Body>.Value, ana.Reply("from_operator").<Body>.Value})
+        Assert.Equal("all of you", cid.Reply("from_operator").<Body>.Value)
+        Assert.False(bob.Gets("from_operator"))
+    End Sub
+
+    <Fact> Public Sub Job11_WindowsOperatorLogsOut()
+        Dim ana As Peer = Login("ana")
+        Dim bob As Peer = Login("bob")
+        Send("Operator_Win_SessionOut", userId:="bob", idOperator:="2")
+        Assert.Equal("2", ana.Reply("operator_discon").<CLIENT_ID>.Value)
+        Assert.False(bob.Gets("operator_discon"))
+    End Sub
 End Class
