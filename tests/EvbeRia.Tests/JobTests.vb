@@ -95,6 +95,25 @@ Public Class JobTests
         Assert.Contains("listen", Status())
     End Sub
 
+    <Fact> Public Sub Job02_WindowsOperatorLogsIn()
+        Dim ana As Peer = Login("ana")
+        Dim bob As Peer = Send("Operator_Win_Session", "First", "bob", strTo:="bob-password")
+        Dim first As XElement = bob.Reply()
+        Assert.Equal({"First", "2"}, {first.<Key>.Value, first.<CLIENT_ID>.Value})
+        Assert.Contains("1:ana", first.<Oper_Connected>.Value)
+        Assert.Equal("2", ana.Reply("new_operator").<CLIENT_ID>.Value)
+        Send("Operator_Win_Session", "again", idOperator:="2")
+        Assert.Equal("ok", bob.Reply().<Connected>.Value)
+    End Sub
+
+    <Fact> Public Sub RepeatedPasswordLogsOutTheOlderSession()
+        Login("ana")
+        Dim bob As Peer = Login("bob")
+        Login("ana")
+        Dim told As XElement = bob.Reply("operator_discon")
+        Assert.Equal({"1", "ana"}, {told.<CLIENT_ID>.Value, told.<USER_ID>.Value})
+    End Sub
+
     <Fact> Public Sub Job03_ClientJoins()
         For Each name As String In "abcdefghijkl"
             Assert.Equal("no_operator", Send("Client_Session", "First", name).Reply().<Key>.Value)
@@ -103,6 +122,88 @@ Public Class JobTests
         Dim joined As XElement = Send("Client_Session", "First", "dora").Reply()
         Assert.Equal({"Client_ID", "1"}, {joined.<Key>.Value, joined.<id_operator>.Value})
         Assert.Equal(joined.<CLIENT_ID>.Value, ana.Reply("Refresh").<Str_To_ID>.Value)
+    End Sub
+
+    <Fact> Public Sub ClientGoesToTheLeastBusyOperator()
+        Login("ana")
+        Login("bob")
+        Dim first As String = Send("Client_Session", "First", "carl").Reply().<id_operator>.Value
+        Dim second As String = Send("Client_Session", "First", "dora").Reply().<id_operator>.Value
+        Assert.NotEqual(first, second)
+    End Sub
+
+    <Fact> Public Sub Job04_ClientComesBackForWhatItMissed()
+        Login("ana")
+        Dim carl As Peer = Join("carl")
+        Send("win_operator_answer", "while you were away", idOperator:="1")
+        Assert.Equal("1", carl.Reply().<Id_LastMess>.Value)
+        Dim missed As XElement = Send("Client_Session", "send_id", clientId:="1", lastMess:="0").Reply()
+        Assert.Equal("Lack_Mess", missed.<Key>.Value)
+        Assert.Contains("while you were away", missed.<Body>.Value)
+        Dim upToDate As XElement = Send("Client_Session", "send_id", clientId:="1", lastMess:="1").Reply()
+        Assert.Equal({"ok", ""}, {upToDate.<Connected>.Value, upToDate.<Key>.Value & ""})
+    End Sub
+
+    <Fact> Public Sub Job05_ClientConsults()
+        Dim ana As Peer = Login("ana")
+        Dim carl As Peer = Join("carl")
+        Send("Client_Consult", "where is my order", clientId:="1", idOperator:="1")
+        Dim echo As XElement = carl.Reply()
+        Assert.Equal({"str_mess", "where is my order", "client"}, {echo.<Key>.Value, echo.<Body>.Value, echo.<Str_To>.Value})
+        Dim consult As XElement = ana.Reply("str_mess")
+        Assert.Equal({"where is my order", "1"}, {consult.<Body>.Value, consult.<CLIENT_ID>.Value})
+    End Sub
+
+    <Fact> Public Sub Job06_KeepAlivesRenewTheLastContact()
+        Dim web As Peer = WebOperator()
+        Dim carl As Peer = Join("carl")
+        Age("User_List", 1, "Time_Conexion")
+        Age("Operator_List", 1, "Last_Contact")
+        Send("session_RecieveTimeOut", clientId:="1")
+        Send("Operator_RecieveTimeOut")
+        Join("dora") ' answered once the keep-alives before it are taken
+        Tick("TimerChkConnection_Tick")
+        Assert.False(web.Gets("Users_Disconnected"))
+        Assert.False(carl.Gets("server_out"))
+    End Sub
+
+    <Fact> Public Sub Job07_WindowsOperatorAnswers()
+        Login("ana")
+        Dim carl As Peer = Join("carl")
+        Dim dora As Peer = Join("dora")
+        Send("win_ch_option_oper", "1", idOperator:="1")
+        Send("win_operator_answer", "only carl", idOperator:="1")
+        Send("win_ch_option_oper", "Todos los clientes", idOperator:="1")
+        Send("win_operator_answer", "everyone", idOperator:="1")
+        Dim toCarl As XElement = carl.Reply()
+        Assert.Equal({"str_mess", "only carl", "1"}, {toCarl.<Key>.Value, toCarl.<Body>.Value, toCarl.<Id_LastMess>.Value})
+        toCarl = carl.Reply()
+        Assert.Equal({"everyone", "2"}, {toCarl.<Body>.Value, toCarl.<Id_LastMess>.Value})
+        Dim toDora As XElement = dora.Reply()
+        Assert.Equal({"everyone", "1"}, {toDora.<Body>.Value, toDora.<Id_LastMess>.Value})
+    End Sub
+
+    <Fact> Public Sub Job08_WebOperatorGetsTheConsultsItMissed()
+        Dim web As Peer = WebOperator()
+        Join("carl")
+        Send("Client_Consult", "are you there", clientId:="1", idOperator:="1")
+        Assert.Equal("are you there", web.Reply("str_mess").<Body>.Value)
+        Dim missed As XElement = Send("Operator_Session", "send_id", lastMess:="0").Reply()
+        Assert.Equal("Lack_Mess", missed.<Key>.Value)
+        Assert.Contains("are you there", missed.<Body>.Value)
+    End Sub
+
+    <Fact> Public Sub Job09_WebOperatorAnswers()
+        Dim web As Peer = WebOperator()
+        Dim carl As Peer = Join("carl")
+        Dim dora As Peer = Join("dora")
+        Send("ch_option_oper", "1")
+        Send("operator_answer", "only carl", idOperator:="1")
+        Send("ch_option_oper", "Todos los clientes")
+        Send("operator_answer", "everyone", idOperator:="1")
+        Assert.Equal({"only carl", "everyone"}, {carl.Reply().<Body>.Value, carl.Reply().<Body>.Value})
+        Assert.Equal("everyone", dora.Reply().<Body>.Value)
+        Assert.Equal({"only carl", "everyone"}, {web.Reply("operator_answer").<Body>.Value, web.Reply("operator_answer").<Body>.Value})
     End Sub
 
     <Fact> Public Sub Job10_OperatorToOperator()
@@ -122,5 +223,44 @@ Public Class JobTests
         Send("Operator_Win_SessionOut", userId:="bob", idOperator:="2")
         Assert.Equal("2", ana.Reply("operator_discon").<CLIENT_ID>.Value)
         Assert.False(bob.Gets("operator_discon"))
+    End Sub
+
+    <Fact> Public Sub Job12_IdleCheckDisconnectsSilentSessions()
+        Dim web As Peer = WebOperator()
+        Dim carl As Peer = Join("carl")
+        Dim dora As Peer = Join("dora")
+        Age("User_List", 1, "Time_Conexion")
+        Age("Operator_List", 1, "Last_Contact")
+        Tick("TimerChkConnection_Tick")
+        Assert.Contains("/1/", web.Reply("Users_Disconnected").<USER_ID>.Value)
+        Assert.Contains("/1/", Sql("select disconusers from operatorsweb where id_operator = 1"))
+        Assert.Equal("server_out", dora.Reply().<Key>.Value)
+        Assert.False(carl.Gets("server_out"))
+    End Sub
+
+    <Fact> Public Sub Job13_SessionPing()
+        Dim web As Peer = WebOperator()
+        Dim carl As Peer = Join("carl")
+        Tick("TimerSessionTimeOut_Tick")
+        Assert.Equal("", carl.Reply().<Key>.Value)
+        Assert.True(web.Gets("SessionTimeOut"))
+    End Sub
+
+    <Fact> Public Sub Job14_ClosingTheWindow()
+        Dim ana As Peer = Login("ana")
+        Dim carl As Peer = Join("carl")
+        Sql("insert into clientes values (1)")
+        form.Invoke(New Action(AddressOf form.Close))
+        Assert.True(window.Join(10000))
+        Assert.True(ana.Gets("ServerOut"))
+        Assert.Equal("server_out", carl.Reply().<Key>.Value)
+        Assert.Equal(0L, Sql("select count(*) from clientes"))
+        Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", 9012))
+    End Sub
+
+    <Fact> Public Sub Job15_NotXmlIsReportedAndServingGoesOn()
+        Call New Peer("this is not xml").Close()
+        Assert.Equal("no_operator", Send("Client_Session", "First").Reply().<Key>.Value)
+        Assert.Contains("error", Status())
     End Sub
 End Class
