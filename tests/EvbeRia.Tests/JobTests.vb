@@ -11,7 +11,7 @@ Public Class JobTests
 
     Public Sub New()
         Environment.CurrentDirectory = Directory.CreateDirectory(folder).FullName
-        Sql(File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(Form1).Assembly.Location), "Chat.sql")))
+        Sql(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Chat.sql")))
         ' What an earlier run left behind, for the start to clear.
         Sql("insert into clientes values (7); insert into messages values (7, 3);
              insert into operatorsweb values (1, 'Anonimous', 'hello', '4', '')")
