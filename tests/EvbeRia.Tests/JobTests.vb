@@ -26,7 +26,7 @@ Public Class JobTests
             Try
                 Send("").Close()
                 Exit Do
-            Catch ex As SocketException When Date.Now < deadline
+            Catch ex As SocketException When Date.Now < deadline AndAlso window.IsAlive
                 Thread.Sleep(100)
             End Try
         Loop
