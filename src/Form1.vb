@@ -22,6 +22,7 @@ Public Class Form1
         Dim password As String
     End Structure
     Delegate Sub StatusInvoker(ByVal t As String)
+    Delegate Sub ClientInvoker(ByVal client As System.Net.Sockets.TcpClient)
     'Variables :
     Dim TimerChkConnection_Interval As Integer = 240000
     Dim TimerSessionTimeOut_Interval As Integer = 600000
@@ -109,8 +110,18 @@ Public Class Form1
     End Sub
     Private Sub Do_Listen(ByVal mobjlistener As System.Net.Sockets.TcpListener)
         Try
-            New_Client(mobjlistener.AcceptTcpClient()) ' Put the client into the object.
+            Dim reader As New System.Threading.Thread(AddressOf Wait_Packet) ' A peer that sends nothing yet holds only its own thread.
+            reader.IsBackground = True
+            reader.Start(mobjlistener.AcceptTcpClient())
+            reader.Join(1000) ' Packets that come at once are still taken in the order they connected.
             Me.Invoke(New StatusInvoker(AddressOf Me.UpdateStatus), New Object() {"New connection"})
+        Catch
+        End Try
+    End Sub
+    Private Sub Wait_Packet(ByVal client As Object)
+        Try
+            client.Client.Poll(-1, System.Net.Sockets.SelectMode.SelectRead) ' Wait for the packet, or the close.
+            Me.Invoke(New ClientInvoker(AddressOf New_Client), New Object() {client}) ' Put the client into the object, on the window's thread as the timers.
         Catch
         End Try
     End Sub
@@ -128,11 +139,11 @@ Public Class Form1
         Dim Bytes(client.ReceiveBufferSize) As Byte ' To store the length of the packet.
         mobjClient = client ' Put the object client inside the var. which contains the object which contains the data of the new client (client information)
         Obj_Stream = mobjClient.GetStream() ' Put the net stream inside the variable. Gets the underlying stream of data. 
-        Obj_Stream.Read(Bytes, 0, Bytes.Length) ' Read Bytes
-        If Bytes.Length >= 1 Then
+        Dim count As Integer = Obj_Stream.Read(Bytes, 0, Bytes.Length) ' Read Bytes
+        If count >= 1 Then
 
 
-            BuildString(Bytes, 0, Bytes.Length) ' Where the message which it will include is created
+            BuildString(Bytes, 0, count) ' Where the message which it will include is created
             SyncLock "Next_Client"
                 Next_Client = True 'We indicate that a client is waiting
             End SyncLock
@@ -171,7 +182,7 @@ Public Class Form1
         Dim packet_items(14) As String
         Dim index As Integer = 0 ' variable to create a index to access to the array.
 
-        Dim LineReceived As String = System.Text.Encoding.UTF8.GetString(Bytes)
+        Dim LineReceived As String = System.Text.Encoding.UTF8.GetString(Bytes, offset, count)
         UpdateStatus("LineReceived: " & LineReceived)
         Dim stringReader As New System.IO.StringReader(LineReceived) ' Obj to read the packets in the format of xml (one to one knot)
         Dim xmlr As New System.Xml.XmlTextReader(stringReader)
@@ -233,7 +244,7 @@ Public Class Form1
 
             Case "Client_Consult" ' This option is used to realize messages directed to other clients 
 
-                Send("<?xml version=""1.0""?><Msg><Body>" & text_mess & "</Body><USER_ID></USER_ID><CLIENT_ID>" & ID_User & "</CLIENT_ID><Str_To>client</Str_To><Str_To_ID></Str_To_ID><Connected></Connected><Id_Mess></Id_Mess><Key>str_mess</Key></Msg>", User_List(ID_User).obj_Client, 0)
+                Send("<?xml version=""1.0""?><Msg><Body>" & System.Security.SecurityElement.Escape(text_mess) & "</Body><USER_ID></USER_ID><CLIENT_ID>" & ID_User & "</CLIENT_ID><Str_To>client</Str_To><Str_To_ID></Str_To_ID><Connected></Connected><Id_Mess></Id_Mess><Key>str_mess</Key></Msg>", User_List(ID_User).obj_Client, 0)
                 Dim ID_LastMess_Oper As Long
                 ' If it is an operator web and  begins a new session.
                 If operator_class = "web_operator" Then
@@ -243,7 +254,7 @@ Public Class Form1
                     user_option = Operator_List(id_operator).user_option
                 End If
 
-                Send("<?xml version=""1.0""?><Msg><Body>" & text_mess & "</Body><USER_ID>" & user_option & "</USER_ID><CLIENT_ID>" & ID_User & "</CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected></Connected><Id_Mess>" & id_mess & "</Id_Mess><Key>str_mess</Key><id_operator></id_operator><Id_LastMess>" & ID_LastMess_Oper & "</Id_LastMess></Msg>", Operator_List(id_operator).obj_Client, 0)
+                Send("<?xml version=""1.0""?><Msg><Body>" & System.Security.SecurityElement.Escape(text_mess) & "</Body><USER_ID>" & user_option & "</USER_ID><CLIENT_ID>" & ID_User & "</CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected></Connected><Id_Mess>" & id_mess & "</Id_Mess><Key>str_mess</Key><id_operator></id_operator><Id_LastMess>" & ID_LastMess_Oper & "</Id_LastMess></Msg>", Operator_List(id_operator).obj_Client, 0)
                 ListBox2.Items.Add("[Client: " & ID_User & "]  [Str_Msg: " & text_mess & "] [Time: " & Date.Now & "] [Id_Mess: " & id_mess & "]")
             Case "session_RecieveTimeOut"
                 User_List(ID_User).Time_Conexion = Date.Now
@@ -500,7 +511,7 @@ Public Class Form1
                                 mess_toclient = mess_toclient + state + "/"
 
                             End While
-                            Send("<?xml version=""1.0""?><Msg><Body>" & mess_toclient & "</Body><USER_ID></USER_ID><CLIENT_ID></CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected></Connected><Id_Mess></Id_Mess><Key>Lack_Mess</Key><id_operator></id_operator><Id_LastMess>" & id_lastMessSend & "</Id_LastMess></Msg>", Operator_Client, 0)
+                            Send("<?xml version=""1.0""?><Msg><Body>" & System.Security.SecurityElement.Escape(mess_toclient) & "</Body><USER_ID></USER_ID><CLIENT_ID></CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected></Connected><Id_Mess></Id_Mess><Key>Lack_Mess</Key><id_operator></id_operator><Id_LastMess>" & id_lastMessSend & "</Id_LastMess></Msg>", Operator_Client, 0)
 
                         End If
                         Try
@@ -683,7 +694,7 @@ Public Class Form1
                     Dim last_mess_send As Long
                     last_mess_send = ID_LastMessServer(Operator_List(id_operator).user_option, text_mess) ' Increases the counter of messages send and saves the message in the collection
                     Try
-                        Send("<?xml version=""1.0""?><Msg><Body>" & text_mess & "</Body><USER_ID></USER_ID><CLIENT_ID>" & user_option & "</CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected></Connected><Id_Mess></Id_Mess><Key>str_mess</Key><id_operator></id_operator><Id_LastMess>" & last_mess_send & "</Id_LastMess></Msg>", User_List(Operator_List(id_operator).user_option).obj_Client, 0)
+                        Send("<?xml version=""1.0""?><Msg><Body>" & text_mess & "</Body><USER_ID></USER_ID><CLIENT_ID>" & Operator_List(id_operator).user_option & "</CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected></Connected><Id_Mess></Id_Mess><Key>str_mess</Key><id_operator></id_operator><Id_LastMess>" & last_mess_send & "</Id_LastMess></Msg>", User_List(Operator_List(id_operator).user_option).obj_Client, 0)
                         ListBox2.Items.Add("[Operator " & id_operator & " ] " & text_mess & "  " & Date.Now & "  Message to client: " & Operator_List(id_operator).user_option)
                     Catch ex As Exception
                         ListBox5.Items.Add("error en ""Key = Win_operator_answer"" (user option = specified)  error= " + ex.ToString)
@@ -949,6 +960,10 @@ Public Class Form1
 
         For j = 1 To Operator_List.Length - 1
             If LCase(Operator_List(j).Session_State) = "connected" Then
+                disconnected_users = ""
+                id_connected_user = ""
+                state = ""
+                state_elapsed_time = False
                 For k = 1 To User_List.Length - 1
                     Try
                         If User_List(k).id_operator = j Then
@@ -958,7 +973,7 @@ Public Class Form1
                                 elapsed_time = diff_time.TotalMinutes
                                 If elapsed_time > 3 Then
                                     User_List(k).Session_State = "disconnected"
-                                    disconnected_users = "/" + disconnected_users + CStr(k) + "/"
+                                    disconnected_users = disconnected_users + "/" + CStr(k) + "/"
                                     state_elapsed_time = True
                                 End If
                             End If
@@ -970,7 +985,7 @@ Public Class Form1
                 '2 lista clientes online 
                 For k = 1 To User_List.Length - 1
                     If User_List(k).id_operator = j Then
-                        If User_List(k).id_operator = 1 Then
+                        If User_List(k).id_operator = j Then
                             If LCase(User_List(k).Session_State) = "connected" Then
                                 id_connected_user = id_connected_user + CStr(k) + "/"
 
@@ -1136,7 +1151,7 @@ Public Class Form1
         Dim location As String
         Dim puntero_path As Integer
         location = System.Reflection.Assembly.GetExecutingAssembly.Location
-        puntero_path = Len(location) - 23
+        puntero_path = Len(location) - Len(System.IO.Path.GetFileName(location))
         strPath = Microsoft.VisualBasic.Left(location, puntero_path)
         Return "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + strPath + "wrtdemo.mdb"
     End Function

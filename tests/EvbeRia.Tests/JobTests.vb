@@ -118,10 +118,12 @@ Public Class JobTests
         For Each name As String In "abcdefghijkl"
             Assert.Equal("no_operator", Send("Client_Session", "First", name).Reply().<Key>.Value)
         Next
+        Dim silent As New TcpClient("127.0.0.1", 9012) ' a peer that sends nothing yet
         Dim ana As Peer = Login("ana")
         Dim joined As XElement = Send("Client_Session", "First", "dora").Reply()
         Assert.Equal({"Client_ID", "1"}, {joined.<Key>.Value, joined.<id_operator>.Value})
         Assert.Equal(joined.<CLIENT_ID>.Value, ana.Reply("Refresh").<Str_To_ID>.Value)
+        silent.Close()
     End Sub
 
     <Fact> Public Sub ClientGoesToTheLeastBusyOperator()
@@ -152,6 +154,10 @@ Public Class JobTests
         Assert.Equal({"str_mess", "where is my order", "client"}, {echo.<Key>.Value, echo.<Body>.Value, echo.<Str_To>.Value})
         Dim consult As XElement = ana.Reply("str_mess")
         Assert.Equal({"where is my order", "1"}, {consult.<Body>.Value, consult.<CLIENT_ID>.Value})
+        Call New Peer("").Close() ' sends nothing: the client keeps its connection
+        Send("Client_Consult", "is 2 &lt; 3 &amp; &lt;Key&gt;x&lt;/Key&gt;", clientId:="1", idOperator:="1")
+        Assert.Equal("is 2 < 3 & <Key>x</Key>", carl.Reply().<Body>.Value)
+        Assert.Equal("is 2 < 3 & <Key>x</Key>", ana.Reply("str_mess").<Body>.Value)
     End Sub
 
     <Fact> Public Sub Job06_KeepAlivesRenewTheLastContact()
@@ -236,6 +242,19 @@ Public Class JobTests
         Assert.Contains("/1/", Sql("select disconusers from operatorsweb where id_operator = 1"))
         Assert.Equal("server_out", dora.Reply().<Key>.Value)
         Assert.False(carl.Gets("server_out"))
+    End Sub
+
+    <Fact> Public Sub IdleCheckTellsEachOperatorOfItsOwnClients()
+        Dim ana As Peer = Login("ana")
+        Dim bob As Peer = Login("bob")
+        Join("carl") ' to bob, as eve; dora to ana
+        Join("dora")
+        Join("eve")
+        Age("User_List", 1, "Time_Conexion")
+        Age("User_List", 2, "Time_Conexion")
+        Tick("TimerChkConnection_Tick")
+        Dim told As XElement = bob.Reply("Users_Disconnected")
+        Assert.Equal({"/1/", "3/"}, {told.<USER_ID>.Value, told.<Str_To>.Value})
     End Sub
 
     <Fact> Public Sub Job13_SessionPing()
