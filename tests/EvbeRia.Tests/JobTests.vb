@@ -245,7 +245,7 @@ Public Class JobTests
     End Sub
 
     <Fact> Public Sub IdleCheckTellsEachOperatorOfItsOwnClients()
-        Dim ana As Peer = Login("ana")
+        Login("ana")
         Dim bob As Peer = Login("bob")
         Join("carl") ' to bob, as eve; dora to ana
         Join("dora")
