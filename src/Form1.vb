@@ -320,13 +320,11 @@ Public Class Form1
                     UpdateStatus("Connected Client:  " & ID_User)
                     Try
                         SyncLock "ID_LastClient"
-                            Dim ID_Oper As String
                             ID_LastClient = ID_LastClient + 1
                             ReDim Preserve User_List(ID_LastClient + 1)
                             ReDim Preserve mess_list(ID_LastClient + 1)
                             Dim next_op As Integer
                             Dim menor_operator As Integer = 1
-                            Dim count_client_first As Integer
                             Dim count_client_ant As Integer
                             Dim operator_clients As Integer 'variable to store the quantity of users choose.
                             Dim name_oper As String
@@ -334,18 +332,16 @@ Public Class Form1
 
                                 If LCase(Operator_List(next_op).Session_State) = "connected" Then
                                     count_client_ant = Operator_List(next_op).count_clients
-                                    count_client_first = next_op
-                                    name_oper = Operator_List(next_op).Operator_Name
 
                                     If menor_operator = 1 Then
                                         operator_clients = count_client_ant
-                                        id_operator = count_client_first
-                                        ID_Oper = name_oper
+                                        id_operator = next_op
+                                        name_oper = Operator_List(next_op).Operator_Name
                                     Else
                                         If operator_clients >= count_client_ant Then
                                             operator_clients = count_client_ant
-                                            id_operator = count_client_first
-                                            ID_Oper = name_oper
+                                            id_operator = next_op
+                                            name_oper = Operator_List(next_op).Operator_Name
                                         End If
                                     End If
                                     menor_operator = menor_operator + 1
@@ -382,21 +378,21 @@ Public Class Form1
                             Next
                             Dim op_write_more As String = ""
                             Dim id_op_write_more As String = ""
-                            Dim id_op_connected As String = ""
-                            For count = 1 To User_List.Length - 1
+                            Dim id_connected_user As String = ""
+                            For i = 1 To User_List.Length - 1
 
-                                If LCase(User_List(count).Session_State) = "connected" Then
-                                    id_op_connected = id_op_connected + CStr(count) + "/"
+                                If LCase(User_List(i).Session_State) = "connected" Then
+                                    id_connected_user = id_connected_user + CStr(i) + "/"
                                 End If
                             Next
-                            Send("<?xml version=""1.0""?><Msg><Body>" & id_op_connected & "</Body><USER_ID>" & ID_Oper & "</USER_ID><CLIENT_ID>" & ID_LastClient & "</CLIENT_ID><Str_To>" & op_write_more & "</Str_To><Str_To_ID></Str_To_ID><Connected>ok</Connected><Id_Mess>" & id_mess & "</Id_Mess><Key>Client_ID</Key><id_operator>" & id_operator & "</id_operator></Msg>", mobjClient, 0)
+                            Send("<?xml version=""1.0""?><Msg><Body>" & id_connected_user & "</Body><USER_ID>" & name_oper & "</USER_ID><CLIENT_ID>" & ID_LastClient & "</CLIENT_ID><Str_To>" & op_write_more & "</Str_To><Str_To_ID></Str_To_ID><Connected>ok</Connected><Id_Mess>" & id_mess & "</Id_Mess><Key>Client_ID</Key><id_operator>" & id_operator & "</id_operator></Msg>", mobjClient, 0)
                             ' If the Operator is a windows operator and Comes a new client, send the user option selected.
                             SyncLock "user_option"
                                 If operator_class <> "web_operator" Then
                                     user_option = Operator_List(id_operator).user_option
                                 End If
                                 Operator_Client = Operator_List(id_operator).obj_Client
-                                Send("<?xml version=""1.0""?><Msg><Body>" + user_option + "</Body><USER_ID>" + id_op_write_more + "</USER_ID><CLIENT_ID></CLIENT_ID><Str_To>" + id_op_connected + "</Str_To><Str_To_ID>" + CStr(ID_LastClient) + "</Str_To_ID><Connected></Connected><Id_Mess></Id_Mess><Key>Refresh</Key></Msg>", Operator_Client, 0)
+                                Send("<?xml version=""1.0""?><Msg><Body>" + user_option + "</Body><USER_ID>" + id_op_write_more + "</USER_ID><CLIENT_ID></CLIENT_ID><Str_To>" + id_connected_user + "</Str_To><Str_To_ID>" + CStr(ID_LastClient) + "</Str_To_ID><Connected></Connected><Id_Mess></Id_Mess><Key>Refresh</Key></Msg>", Operator_Client, 0)
                             End SyncLock
                         End SyncLock
                     Catch ex As Exception
@@ -566,7 +562,7 @@ Public Class Form1
                         id_lastoperator = id_lastoperator + 1
                         ReDim Preserve Operator_List(id_lastoperator + 1)
 
-                        Dim pos_demo As Integer = id_lastoperator
+                        Dim id_new_operator As Integer = id_lastoperator
                         Dim i As Integer
                         For i = 1 To Operator_List.Length - 1
                             If LCase(Operator_List(i).password) = LCase(user_password) Then
@@ -595,11 +591,11 @@ Public Class Form1
                             End If
                         Next
                         Operator_Client = mobjClient
-                        Send("<?xml version=""1.0""?><Msg><Body></Body><USER_ID></USER_ID><CLIENT_ID>" & pos_demo & "</CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected>ok</Connected><Id_Mess></Id_Mess><Key>First</Key><nothing></nothing><Oper_Connected>" & sender_op & "</Oper_Connected></Msg>", Operator_Client, 0)
+                        Send("<?xml version=""1.0""?><Msg><Body></Body><USER_ID></USER_ID><CLIENT_ID>" & id_new_operator & "</CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected>ok</Connected><Id_Mess></Id_Mess><Key>First</Key><nothing></nothing><Oper_Connected>" & sender_op & "</Oper_Connected></Msg>", Operator_Client, 0)
                         Dim i_operator As Integer
                         For i_operator = 1 To Operator_List.Length - 1
-                            If i_operator <> pos_demo Then
-                                Send("<?xml version=""1.0""?><Msg><Body></Body><USER_ID>" & user_client_name & "</USER_ID><CLIENT_ID>" & pos_demo & "</CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected>ok</Connected><Id_Mess></Id_Mess><Key>new_operator</Key><nothing></nothing><Oper_Connected></Oper_Connected></Msg>", Operator_List(i_operator).obj_Client, 0)
+                            If i_operator <> id_new_operator Then
+                                Send("<?xml version=""1.0""?><Msg><Body></Body><USER_ID>" & user_client_name & "</USER_ID><CLIENT_ID>" & id_new_operator & "</CLIENT_ID><Str_To></Str_To><Str_To_ID></Str_To_ID><Connected>ok</Connected><Id_Mess></Id_Mess><Key>new_operator</Key><nothing></nothing><Oper_Connected></Oper_Connected></Msg>", Operator_List(i_operator).obj_Client, 0)
                             End If
                         Next
                         ' tell to the other operators that a old operator in discon and is an operator new, new in the session.
@@ -757,11 +753,11 @@ Public Class Form1
         Return id_last_mess
     End Function
 
-    Public Sub Send(ByVal Data As String, ByVal mobjClient1 As System.Net.Sockets.TcpClient, ByVal Id As Integer)
+    Public Sub Send(ByVal Data As String, ByVal client As System.Net.Sockets.TcpClient, ByVal Id As Integer)
 
         Try
-            SyncLock mobjClient1.GetStream ' Read in the collection if there's a stream of data activates it even avoiding other threats.
-                Dim writer As New System.IO.StreamWriter(mobjClient1.GetStream()) ' Object to send the writing to StreamWriter.
+            SyncLock client.GetStream ' Read in the collection if there's a stream of data activates it even avoiding other threats.
+                Dim writer As New System.IO.StreamWriter(client.GetStream()) ' Object to send the writing to StreamWriter.
                 writer.Write(Data) ' Sends and Writes the information of its variable data.
                 writer.Flush() ' Cleans and sends its data.
                 UpdateStatus("Send message: " + Data)
