@@ -289,11 +289,11 @@ Public Class Form1
                                 i = i + 1
                                 Dim state As String = ""
                                 Dim c As String
-                                If CStr(user_mess.Chars(char_index)) = "/" Then
+                                If user_mess.Chars(char_index) = "/"c Then
                                     char_index = char_index + 2
                                 End If
-                                While Not CStr(user_mess.Chars(char_index)) = "/" And char_index < user_mess.Length - 1
-                                    c = (user_mess.Chars(char_index))
+                                While Not user_mess.Chars(char_index) = "/"c And char_index < user_mess.Length - 1
+                                    c = user_mess.Chars(char_index)
 
                                     state = state + c
                                     char_index = char_index + 1
@@ -419,7 +419,7 @@ Public Class Form1
             Case "Operator_RecieveTimeOut"
                 Operator_List(1).Last_Contact = Date.Now
             Case "ch_option_oper"
-                SyncLock ("user_option")
+                SyncLock "user_option"
                     user_option = text_mess
                 End SyncLock
             Case "win_ch_option_oper" ' win option change.
@@ -492,11 +492,11 @@ Public Class Form1
                                 i = i + 1
                                 Dim state As String = ""
                                 Dim c As String
-                                If CStr(user_mess.Chars(n)) = "/" Then
+                                If user_mess.Chars(n) = "/"c Then
                                     n = n + 2
                                 End If
-                                While Not CStr(user_mess.Chars(n)) = "/" And n < user_mess.Length - 1
-                                    c = (user_mess.Chars(n))
+                                While Not user_mess.Chars(n) = "/"c And n < user_mess.Length - 1
+                                    c = user_mess.Chars(n)
                                     state = state + c
                                     n = n + 1
                                 End While
