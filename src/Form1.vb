@@ -546,18 +546,13 @@ Public Class Form1
                 End Try
             Case "Operator_Win_Session" ' If it is the first operator, initializes Array Operator_List with his information.
                 Dim operator_stateOld As Boolean = False
-                Dim send_message_operators As Boolean = False  ' to send a message from when an operator to other
                 If text_mess = "First" Then
                     Try
                         Dim id_operator_old As String
                         Dim operator_name As String
-                        Dim state As String
                         Dim sender_op As String ' variable that contains message send to the other operators(indicates that connected operator).
-                        Dim user_write_more As String  ' variable that contains the user who writes. 
                         Dim user_password As String
                         sender_op = ""
-                        state = "connected"
-                        user_write_more = user_client_name
                         user_password = operator_client_name
                         id_lastoperator = id_lastoperator + 1
                         ReDim Preserve Operator_List(id_lastoperator + 1)
@@ -835,11 +830,9 @@ Public Class Form1
 
     Private Sub UpdateTbloperators(ByVal tablename As String)
 
-        Dim state As Byte
         Dim operator_name As String
         Dim password As String
         Dim str_mess As String = ""
-        Dim state_oper As String = "disconnected"
         Dim query As String
         Try
             SyncLock "operators"
@@ -899,7 +892,6 @@ Public Class Form1
     Private Sub DeleteTbloperatorsweb(ByVal tablename As String)
         Dim id_operator As Integer
         Dim query As String
-        Dim disconnected_users As String = ""
         Try
             SyncLock "operatorsweb"
                 query = "select * from operatorsweb"
@@ -945,14 +937,11 @@ Public Class Form1
         Dim disconnected_users As String = ""
         Dim user_option As String
         Dim diff_time As TimeSpan
-        Dim mess_id_oper As String
         Dim count_clients_conection As String ' count of conected users;
         Dim count_clients_conect As Integer = 0
         Dim id_connected_user As String = ""
-        Dim OPERATORS_DB As String = ""
         my_time = Now
         Dim state As String = ""
-        Dim id_mess As String = ""
 
         For j = 1 To Operator_List.Length - 1
             If LCase(Operator_List(j).Session_State) = "connected" Then
@@ -978,7 +967,7 @@ Public Class Form1
                     End Try
 
                 Next
-                '2 lista clientes online 
+                ' lista clientes online 
                 For k = 1 To User_List.Length - 1
                     If User_List(k).id_operator = j Then
                         If User_List(k).id_operator = j Then
