@@ -970,11 +970,9 @@ Public Class Form1
                 ' lista clientes online 
                 For k = 1 To User_List.Length - 1
                     If User_List(k).id_operator = j Then
-                        If User_List(k).id_operator = j Then
-                            If LCase(User_List(k).Session_State) = "connected" Then
-                                id_connected_user = id_connected_user + CStr(k) + "/"
+                        If LCase(User_List(k).Session_State) = "connected" Then
+                            id_connected_user = id_connected_user + CStr(k) + "/"
 
-                            End If
                         End If
                     End If
                 Next
